@@ -62,14 +62,14 @@ Public Class ExcelRow
             Dim xclStyle As XSSFCellStyle = WorkBk.CreateCellStyle
 
             Dim Font As XSSFFont = WorkBk.CreateFont
-            Dim xclBrush As XSSFColor = New XSSFColor(aCell.FontColour)
+            Dim xclBrush As XSSFColor = New XSSFColor(New Byte() {aCell.FontColour.R, aCell.FontColour.G, aCell.FontColour.B})
             Font.SetColor(xclBrush)
             Font.IsBold = aCell.IsBold
             Font.FontHeightInPoints = aCell.FontSize
             xclStyle.SetFont(Font)
 
             'set background
-            Dim xclBack As XSSFColor = New XSSFColor(aCell.BackColour)
+            Dim xclBack As XSSFColor = New XSSFColor(New Byte() {aCell.BackColour.R, aCell.BackColour.G, aCell.BackColour.B})
             xclStyle.SetFillForegroundColor(xclBack)
             ' A solid pattern is needed for the fill foreground colour to show as the cell
             ' background.
