@@ -40,7 +40,7 @@ Public Class ExcelFile
             ' With this policy, a missing cell comes back as Nothing, which the cell checks in
             ' GetSheet depend on.
             WorkBk.missingcellpolicy = MissingCellPolicy.RETURN_NULL_AND_BLANK
-            Filename = FileName
+            Me.Filename = FileName
             If File.Exists(FileName) Then
                 OpenExistingFile()
             End If
