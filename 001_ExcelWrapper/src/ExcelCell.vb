@@ -21,7 +21,7 @@ Public Class ExcelCell
 #Region " private variables "
 
     Private _Fontname As String
-    Private _FontSize As Short
+    Private _FontSize As Double
     Private _CellValue As Object
     ''' <summary>
     ''' X is the number of columns across and Y the number of rows down, both counting the cell
@@ -173,10 +173,6 @@ Public Class ExcelCell
             _ImageSource = value
         End Set
     End Property
-    ''' <summary>
-    ''' The value is stored as Short, so a fractional size is rounded with banker's rounding: 10.5
-    ''' becomes 10 and 11.5 becomes 12.
-    ''' </summary>
     Public Property FontSize() As Double
         Get
             Return _FontSize

@@ -106,9 +106,9 @@ Public Class WBSheet
                             .IsBold = False
                         End If
                         .Alignment = Alignment
-                        ' AllOK holds only the result of the last cell written. Each failed cell
-                        ' has already shown its own message.
-                        AllOK = aRow.AddTextCell(aCell)
+                        ' AllOK turns False once any cell fails. Each failed cell has already
+                        ' shown its own message.
+                        If Not aRow.AddTextCell(aCell) Then AllOK = False
                     End If
                 End With
             Next
@@ -167,7 +167,7 @@ Public Class WBSheet
     Public Sub AutosizeColumn(ByVal ColNumber As Short)
 
 
-        _Sheet.SetColumnWidth(ColNumber, 50)
+        _Sheet.AutoSizeColumn(ColNumber)
     End Sub
 
 End Class

@@ -108,7 +108,7 @@ Public Class WritingTests
         Dim xf As ExcelWrapper.ExcelFile = NewFileWithSheet(sheet)
         Dim aRow As New ExcelWrapper.ExcelRow(2)
         sheet.AddRow(aRow)
-        Dim aCell As New ExcelWrapper.ExcelCell With {.ColNumber = 1, .CellValue = "Poles", .FontSize = 14,
+        Dim aCell As New ExcelWrapper.ExcelCell With {.ColNumber = 1, .CellValue = "Poles", .FontSize = 10.5,
             .IsBold = True, .FontColour = Color.Red, .BackColour = Color.Yellow,
             .Alignment = ExcelWrapper.ExcelCell.ExcelAlignment.Centre, .MergedRange = New Point(3, 2)}
         Assert.True(aRow.AddTextCell(aCell))
@@ -119,7 +119,7 @@ Public Class WritingTests
         Dim cell As XSSFCell = CType(sht.GetRow(2).GetCell(1), XSSFCell)
         Dim font As XSSFFont = CType(cell.CellStyle.GetFont(sht.Workbook), XSSFFont)
         Assert.Equal("Poles", cell.StringCellValue)
-        Assert.Equal(14.0, font.FontHeightInPoints)
+        Assert.Equal(10.5, font.FontHeightInPoints)
         Assert.True(font.IsBold)
         Assert.Equal(New Byte() {255, 0, 0}, font.GetXSSFColor().RGB)
         Assert.Equal(New Byte() {255, 255, 0}, CType(cell.CellStyle, XSSFCellStyle).FillForegroundXSSFColor.RGB)
@@ -143,6 +143,18 @@ Public Class WritingTests
         Assert.Equal(Png, pict.PictureData.Data)
         Assert.Equal(3, pict.ClientAnchor.Row1)
         Assert.Equal(2, pict.ClientAnchor.Col1)
+    End Sub
+
+    <Fact>
+    Public Sub AutosizeColumnFitsTheColumnToItsText()
+        Dim sheet As ExcelWrapper.WBSheet = Nothing
+        Dim xf As ExcelWrapper.ExcelFile = NewFileWithSheet(sheet)
+        Const text As String = "A rather long pole description text"
+        sheet.AddRow(0, New Object() {text}, False, ExcelWrapper.ExcelCell.ExcelAlignment.Left)
+        sheet.AutosizeColumn(0)
+
+        ' Widths are in 1/256ths of a character.
+        Assert.True(SavedSheet(xf).GetColumnWidth(0) >= text.Length * 256 * 3 \ 4)
     End Sub
 
     <Fact>
