@@ -126,9 +126,9 @@ Public Class ExcelFile
     Public Sub Save()
         Try
             ' FileMode.Create overwrites any existing file with the whole workbook.
-            Dim fs As New System.IO.FileStream(Filename, System.IO.FileMode.Create)
-            WorkBk.Write(fs)
-            fs.Close()
+            Using fs As New System.IO.FileStream(Filename, System.IO.FileMode.Create)
+                WorkBk.Write(fs)
+            End Using
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Information, MethodBase.GetCurrentMethod().Name)
         End Try
@@ -138,13 +138,13 @@ Public Class ExcelFile
     End Sub
     Private Sub OpenExistingFile()
         Try
-            Dim fs As New FileStream(Filename, FileMode.Open, FileAccess.Read)
-            If isXLSX Then
-                WorkBk = New XSSFWorkbook(fs)
-            Else
-                WorkBk = New HSSFWorkbook(fs)
-            End If
-            fs.Close()
+            Using fs As New FileStream(Filename, FileMode.Open, FileAccess.Read)
+                If isXLSX Then
+                    WorkBk = New XSSFWorkbook(fs)
+                Else
+                    WorkBk = New HSSFWorkbook(fs)
+                End If
+            End Using
             ' Set again because the loaded workbook replaces the empty one created in the
             ' constructor.
             WorkBk.missingcellpolicy = MissingCellPolicy.RETURN_NULL_AND_BLANK
@@ -164,7 +164,7 @@ Public Class ExcelFile
         Return GetSheet(0, dicTypes)
     End Function
     Public Function GetSheet(ByVal Index As Integer, Optional ByVal dicTypes As Dictionary(Of Short, Type) = Nothing) As DataTable
-        Return GetSheet(SheetNames(Index), dicTypes)
+        Return GetSheet(WorkBk.GetSheetName(Index), dicTypes)
     End Function
 
     Public Function GetSheet(ByVal ShtName As String, Optional ByVal dicTypes As Dictionary(Of Short, Type) = Nothing) As DataTable
@@ -189,17 +189,18 @@ Again:
             End If
             Sht = WorkBk.getsheet(ShtName)
             If Not IsNothing(Sht) Then
-                If Not IsDBNull(Sht.getrow(0)) Then
-                    ' The column count comes from the number of cells in row 0 alone. Cells
-                    ' further right in later rows are never read.
-                    Dim columnCount As Integer = Sht.getrow(0).cells.Count
+                If Not IsDBNull(Sht.getrow(0)) AndAlso Not IsNothing(Sht.getrow(0)) Then
+                    ' The column count runs to the last cell of row 0 alone, blank cells between
+                    ' included. Cells further right in later rows are never read.
+                    Dim columnCount As Integer = Sht.getrow(0).LastCellNum
                     For i As Integer = 0 To columnCount - 1
                         Dim newColumn = New DataColumn()
                         Dim colname As String
                         If FirstRowIsHeaders Then
 
 
-                            colname = Sht.getrow(0).getcell(i).stringcellvalue.ToString().Trim()
+                            ' A missing header cell reads as blank, so the table names that column.
+                            colname = Sht.getrow(0).getcell(i, MissingCellPolicy.CREATE_NULL_AS_BLANK).stringcellvalue.ToString().Trim()
                             c_row = 1
                             If IsNothing(dDict) = False Then
                                 If dDict.ContainsKey(i) Then
@@ -269,14 +270,21 @@ Again:
                                                     Dim xlsxEvaluator As XSSFFormulaEvaluator = WorkBk.getcreationhelper().createformulaevaluator()
                                                     Dim cellforEval As XSSFCell = Sht.getrow(c_row).getcell(cColumn)
                                                     Dim cmt As CellValue = xlsxEvaluator.Evaluate(cellforEval)
-                                                    ' Only the numeric result of the evaluated formula
-                                                    ' is stored.
-                                                    dr(cColumn) = cmt.NumberValue
+                                                    ' The evaluated result is stored as its own type.
+                                                    Select Case cmt.CellType
+                                                        Case CellType.String : dr(cColumn) = cmt.StringValue
+                                                        Case CellType.Boolean : dr(cColumn) = cmt.BooleanValue
+                                                        Case Else : dr(cColumn) = cmt.NumberValue
+                                                    End Select
                                                 Else
                                                     Dim evaluator As HSSFFormulaEvaluator = WorkBk.getcreationhelper().createformulaevaluator()
                                                     Dim cellforEval As HSSFCell = Sht.getrow(c_row).getcell(cColumn)
                                                     Dim cmt As CellValue = evaluator.Evaluate(cellforEval)
-                                                    dr(cColumn) = cmt.NumberValue
+                                                    Select Case cmt.CellType
+                                                        Case CellType.String : dr(cColumn) = cmt.StringValue
+                                                        Case CellType.Boolean : dr(cColumn) = cmt.BooleanValue
+                                                        Case Else : dr(cColumn) = cmt.NumberValue
+                                                    End Select
                                                 End If
                                             Case Else
                                                 dr(cColumn) = Sht.getrow(c_row).getcell(cColumn).stringcellvalue

@@ -110,12 +110,13 @@ Public Class ExcelRow
         Try
 
             'Read image into byte array
-            Dim fileStream As FileStream = New FileStream(aCell.ImageSource, FileMode.Open)
-            Dim PictureData As Byte() = IOUtils.ToByteArray(fileStream)
+            Dim PictureData As Byte()
+            Using fileStream As FileStream = New FileStream(aCell.ImageSource, FileMode.Open)
+                PictureData = IOUtils.ToByteArray(fileStream)
+            End Using
 
             ' The picture is always registered as PNG, whatever format the file has.
             Dim PictureIdx As Integer = WorkBk.AddPicture(PictureData, XSSFWorkbook.PICTURE_TYPE_PNG)
-            fileStream.Close()
 
             ' Get the creation helper
             Dim helper As XSSFCreationHelper = WorkBk.GetCreationHelper

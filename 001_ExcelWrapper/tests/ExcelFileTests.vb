@@ -77,19 +77,44 @@ Public Class ExcelFileTests
             ' Without dicTypes every column is text.
             Assert.Equal("12.5", dt.Rows(1)("length"))
         Next
+
+        ' A wrapper for a new workbook reads the sheets added to it by position too.
+        Dim fresh As New ExcelWrapper.ExcelFile(TempName(".xlsx"), True)
+        Dim sheet As New ExcelWrapper.WBSheet("New")
+        fresh.AddSheet(sheet)
+        sheet.AddRow(0, New Object() {"code"}, True, ExcelWrapper.ExcelCell.ExcelAlignment.Left)
+        sheet.AddRow(1, New Object() {"P9"}, False, ExcelWrapper.ExcelCell.ExcelAlignment.Left)
+        Assert.Equal("P9", fresh.GetFirstSheet().Rows(0)("code"))
+    End Sub
+
+    <Fact>
+    Public Sub BlankHeaderCellKeepsTheColumnsToItsRight()
+        Dim wb As New XSSFWorkbook()
+        FillSheet(wb, "Poles", Poles)
+        Dim header As IRow = wb.GetSheetAt(0).GetRow(0)
+        header.RemoveCell(header.GetCell(1))
+        Dim dt As DataTable = New ExcelWrapper.ExcelFile(SaveBook(wb, ".xlsx")).GetFirstSheet()
+
+        Assert.Equal(3, dt.Columns.Count)
+        Assert.Equal("12.5", dt.Rows(1)(1))
+        Assert.Equal("25", dt.Rows(1)("total"))
     End Sub
 
     <Theory>
     <InlineData(".xls")>
     <InlineData(".xlsx")>
-    Public Sub FormulaCellsReadAsTheirEvaluatedNumber(ext As String)
+    Public Sub FormulaCellsReadAsTheirEvaluatedValue(ext As String)
         Dim wb As IWorkbook = If(ext = ".xls", CType(New HSSFWorkbook(), IWorkbook), New XSSFWorkbook())
         FillSheet(wb, "Poles", Poles)
-        Dim dt As DataTable = New ExcelWrapper.ExcelFile(SaveBook(wb, ext)).GetFirstSheet(New Dictionary(Of Short, Type) From {{2, GetType(Double)}})
+        FillSheet(wb, "Checks", New Object() {"label", "check"}, New Object() {"=""P""&""1""", "=1>0"})
+        Dim xf As New ExcelWrapper.ExcelFile(SaveBook(wb, ext))
+        Dim dt As DataTable = xf.GetFirstSheet(New Dictionary(Of Short, Type) From {{2, GetType(Double)}})
 
         Assert.Equal(New Object() {20.0, 25.0, 18.0}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("total")).ToArray())
         ' Columns not in dicTypes take their type from the first data row.
         Assert.Equal(GetType(Double), dt.Columns("length").DataType)
+        ' Text and boolean results keep their value.
+        Assert.Equal(New Object() {"P1", "True"}, xf.GetSheet("Checks").Rows(0).ItemArray)
     End Sub
 
     <Fact>
