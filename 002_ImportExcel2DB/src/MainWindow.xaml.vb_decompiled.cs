@@ -75,15 +75,15 @@ namespace ImportExcel2DB
         void btnBr1_Click(System.Object sender, System.Windows.RoutedEventArgs e)
         {
             var OpenFileDialog1 = new OpenFileDialog();
-            OpenFileDialog1.ShowDialog();
-            this.txtFile.Text = OpenFileDialog1.FileName;
+            if (OpenFileDialog1.ShowDialog() == true)
+                this.txtFile.Text = OpenFileDialog1.FileName;
         }
         
         void btnBr2_Click(System.Object sender, System.Windows.RoutedEventArgs e)
         {
             var OpenFileDialog1 = new OpenFileDialog();
-            OpenFileDialog1.ShowDialog();
-            this.txtin.Text = OpenFileDialog1.FileName;
+            if (OpenFileDialog1.ShowDialog() == true)
+                this.txtin.Text = OpenFileDialog1.FileName;
         }
         
         bool Copyy()
@@ -107,11 +107,11 @@ namespace ImportExcel2DB
                 this.dr["diamButtLong"] = RuntimeHelpers.GetObjectValue(this.dr2[13]);
                 this.dr["diamButtTrans"] = RuntimeHelpers.GetObjectValue(this.dr2[14]);
                 this.dr["limitTrans"] = RuntimeHelpers.GetObjectValue(this.dr2[18]);
-                this.dr["limitDownload"] = RuntimeHelpers.GetObjectValue(this.dr2[23]);
+                this.dr["limitDownload"] = RuntimeHelpers.GetObjectValue(this.dr2[21]);
                 this.dr["limitnowind"] = RuntimeHelpers.GetObjectValue(this.dr2[15]);
                 this.dr["limitwind1"] = RuntimeHelpers.GetObjectValue(this.dr2[16]);
                 this.dr["limitwind2"] = RuntimeHelpers.GetObjectValue(this.dr2[17]);
-                this.dr["limitultimate"] = RuntimeHelpers.GetObjectValue(this.dr2[17]);
+                this.dr["limitultimate"] = RuntimeHelpers.GetObjectValue(this.dr2[19]);
                 this.dr["limitdownult"] = RuntimeHelpers.GetObjectValue(this.dr2[23]);
                 this.dr["limitultimatetrans"] = RuntimeHelpers.GetObjectValue(this.dr2[20]);
                 this.dr["remarks"] = RuntimeHelpers.GetObjectValue(this.dr2[24]);
