@@ -1,23 +1,18 @@
 using System;
 using System.Data;
 using System.IO;
-using System.Runtime.CompilerServices;
 using System.Windows;
-using System.Windows.Controls;
-using System.Windows.Markup;
 using ExcelWrapper;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
-using Microsoft.VisualBasic.FileIO;
 using Microsoft.Win32;
 
 namespace ImportExcel2DB
 {
-    [DesignerGenerated]
-    public partial class MainWindow : Window, IComponentConnector
+    public partial class MainWindow : Window
     {
-        DataRow dr;
-        DataRow dr2;
+        DataRow newRow;
+        DataRow sheetRow;
         
         public MainWindow()
         {
@@ -34,8 +29,7 @@ namespace ImportExcel2DB
             try
             {
                 ExcelFile MyExcel = new ExcelFile(this.txtFile.Text, false);
-                DataTable mytable = new DataTable();
-                mytable = MyExcel.GetFirstSheet(null);
+                DataTable mytable = MyExcel.GetFirstSheet(null);
                 DataSet ds = new DataSet();
                 ds.ReadXml(this.txtin.Text, System.Data.XmlReadMode.ReadSchema);
                 Random random = new Random();
@@ -44,13 +38,13 @@ namespace ImportExcel2DB
                 System.IO.File.Copy(this.txtin.Text, newfile, true);
                 DataTable table = ds.Tables["structures1"];
                 short counter = 0;
-                foreach (DataRow currentDr2 in mytable.Rows)
+                foreach (DataRow currentSheetRow in mytable.Rows)
                 {
-                    dr2 = currentDr2;
-                    dr = table.NewRow();
-                    if (Copyy())
+                    sheetRow = currentSheetRow;
+                    newRow = table.NewRow();
+                    if (CopyRow())
                     {
-                        table.Rows.Add(dr);
+                        table.Rows.Add(newRow);
                         counter = checked((short)(counter + 1));
                     }
                 }
@@ -59,10 +53,7 @@ namespace ImportExcel2DB
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                Interaction.MsgBox(exception.Message, MsgBoxStyle.OkOnly, null);
-                ProjectData.ClearProjectError();
+                Interaction.MsgBox(ex.Message, MsgBoxStyle.OkOnly, null);
             }
         }
         
@@ -86,50 +77,45 @@ namespace ImportExcel2DB
                 this.txtin.Text = OpenFileDialog1.FileName;
         }
         
-        bool Copyy()
+        bool CopyRow()
         {
-            bool Result;
             try
             {
-                this.dr["code"] = RuntimeHelpers.GetObjectValue(this.dr2[0]);
-                this.dr["description"] = RuntimeHelpers.GetObjectValue(this.dr2[1]);
-                this.dr["defLength"] = RuntimeHelpers.GetObjectValue(this.dr2[2]);
-                this.dr["defSunk1"] = RuntimeHelpers.GetObjectValue(this.dr2[3]);
-                this.dr["defHeight"] = RuntimeHelpers.GetObjectValue(this.dr2[4]);
-                this.dr["material"] = RuntimeHelpers.GetObjectValue(this.dr2[5]);
-                this.dr["weightTotal"] = RuntimeHelpers.GetObjectValue(this.dr2[6]);
-                this.dr["diamTipLong"] = RuntimeHelpers.GetObjectValue(this.dr2[7]);
-                this.dr["diamTipTrans"] = RuntimeHelpers.GetObjectValue(this.dr2[8]);
-                this.dr["diamAvLong"] = RuntimeHelpers.GetObjectValue(this.dr2[9]);
-                this.dr["diamAvTrans"] = RuntimeHelpers.GetObjectValue(this.dr2[10]);
-                this.dr["diamGLLong"] = RuntimeHelpers.GetObjectValue(this.dr2[11]);
-                this.dr["diamGLTrans"] = RuntimeHelpers.GetObjectValue(this.dr2[12]);
-                this.dr["diamButtLong"] = RuntimeHelpers.GetObjectValue(this.dr2[13]);
-                this.dr["diamButtTrans"] = RuntimeHelpers.GetObjectValue(this.dr2[14]);
-                this.dr["limitTrans"] = RuntimeHelpers.GetObjectValue(this.dr2[18]);
-                this.dr["limitDownload"] = RuntimeHelpers.GetObjectValue(this.dr2[21]);
-                this.dr["limitnowind"] = RuntimeHelpers.GetObjectValue(this.dr2[15]);
-                this.dr["limitwind1"] = RuntimeHelpers.GetObjectValue(this.dr2[16]);
-                this.dr["limitwind2"] = RuntimeHelpers.GetObjectValue(this.dr2[17]);
-                this.dr["limitultimate"] = RuntimeHelpers.GetObjectValue(this.dr2[19]);
-                this.dr["limitdownult"] = RuntimeHelpers.GetObjectValue(this.dr2[23]);
-                this.dr["limitultimatetrans"] = RuntimeHelpers.GetObjectValue(this.dr2[20]);
-                this.dr["remarks"] = RuntimeHelpers.GetObjectValue(this.dr2[24]);
-                this.dr["Favourite"] = RuntimeHelpers.GetObjectValue(this.dr2[25]);
-                this.dr["setName"] = RuntimeHelpers.GetObjectValue(this.dr2[26]);
-                this.dr["geometry"] = Conversions.ToBoolean(this.dr2[27]);
-                Result = true;
+                this.newRow["code"] = this.sheetRow[0];
+                this.newRow["description"] = this.sheetRow[1];
+                this.newRow["defLength"] = this.sheetRow[2];
+                this.newRow["defSunk1"] = this.sheetRow[3];
+                this.newRow["defHeight"] = this.sheetRow[4];
+                this.newRow["material"] = this.sheetRow[5];
+                this.newRow["weightTotal"] = this.sheetRow[6];
+                this.newRow["diamTipLong"] = this.sheetRow[7];
+                this.newRow["diamTipTrans"] = this.sheetRow[8];
+                this.newRow["diamAvLong"] = this.sheetRow[9];
+                this.newRow["diamAvTrans"] = this.sheetRow[10];
+                this.newRow["diamGLLong"] = this.sheetRow[11];
+                this.newRow["diamGLTrans"] = this.sheetRow[12];
+                this.newRow["diamButtLong"] = this.sheetRow[13];
+                this.newRow["diamButtTrans"] = this.sheetRow[14];
+                this.newRow["limitTrans"] = this.sheetRow[18];
+                this.newRow["limitDownload"] = this.sheetRow[21];
+                this.newRow["limitnowind"] = this.sheetRow[15];
+                this.newRow["limitwind1"] = this.sheetRow[16];
+                this.newRow["limitwind2"] = this.sheetRow[17];
+                this.newRow["limitultimate"] = this.sheetRow[19];
+                this.newRow["limitdownult"] = this.sheetRow[23];
+                this.newRow["limitultimatetrans"] = this.sheetRow[20];
+                this.newRow["remarks"] = this.sheetRow[24];
+                this.newRow["Favourite"] = this.sheetRow[25];
+                this.newRow["setName"] = this.sheetRow[26];
+                this.newRow["geometry"] = Conversions.ToBoolean(this.sheetRow[27]);
+                return true;
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                Interaction.MsgBox(Operators.ConcatenateObject(Operators.ConcatenateObject(Operators.ConcatenateObject("Code: ", this.dr2[0]), "\r\n"), exception.Message), 
+                Interaction.MsgBox(Operators.ConcatenateObject(Operators.ConcatenateObject(Operators.ConcatenateObject("Code: ", this.sheetRow[0]), "\r\n"), ex.Message), 
                     MsgBoxStyle.Information, "Import");
-                Result = false;
-                ProjectData.ClearProjectError();
+                return false;
             }
-            return Result;
         }
     }
 }
