@@ -181,12 +181,6 @@ Again:
             Dim dtConv As New DataTable
             dtConv.TableName = "Table_" & ShtName
             Dim Sht As Object
-
-            If isXLSX = True Then
-                Sht = New XSSFSheet()
-            Else
-                Sht = New HSSFSheet(WorkBk)
-            End If
             Sht = WorkBk.getsheet(ShtName)
             If Not IsNothing(Sht) Then
                 If Not IsDBNull(Sht.getrow(0)) AndAlso Not IsNothing(Sht.getrow(0)) Then
